@@ -239,10 +239,14 @@ Public NotInheritable Class ThisAddIn
         If Directory.Exists(lclFolderPath) = False Then
             Dim usersid As New Security.Principal.SecurityIdentifier(Security.Principal.WellKnownSidType.BuiltinUsersSid, Nothing)
             Dim dirInfo As DirectoryInfo = Directory.CreateDirectory(lclFolderPath)
-            Dim secCurrent As System.Security.AccessControl.DirectorySecurity = dirInfo.GetAccessControl()
-            secCurrent.ModifyAccessRule(System.Security.AccessControl.AccessControlModification.Add, _
-                                        New System.Security.AccessControl.FileSystemAccessRule(usersid, Security.AccessControl.FileSystemRights.Modify + Security.AccessControl.FileSystemRights.ReadAndExecute + Security.AccessControl.FileSystemRights.Write, Security.AccessControl.AccessControlType.Allow), False)
-            dirInfo.SetAccessControl(secCurrent)
+            Try
+                Dim secCurrent As System.Security.AccessControl.DirectorySecurity = dirInfo.GetAccessControl()
+                secCurrent.ModifyAccessRule(System.Security.AccessControl.AccessControlModification.Add, _
+                                            New System.Security.AccessControl.FileSystemAccessRule(usersid, Security.AccessControl.FileSystemRights.Modify + Security.AccessControl.FileSystemRights.ReadAndExecute + Security.AccessControl.FileSystemRights.Write, Security.AccessControl.AccessControlType.Allow), False)
+                dirInfo.SetAccessControl(secCurrent)
+            Catch ex As PlatformNotSupportedException
+                ' The platform keeps no access rules; the folder stays as created.
+            End Try
         End If
         Return lclFolderPath
     End Function
