@@ -82,6 +82,14 @@ Public Class AddInHarness
         Answer(Sub(F) ClickButton(F, ButtonText))
     End Sub
 
+    ''' <summary>Queues the answer to the next file dialog: types the path and confirms.</summary>
+    Public Shared Sub AnswerFile(ByVal FileName As String)
+        Answer(Sub(F)
+                   AllControls(F).OfType(Of ComboBox)().First(Function(C) C.DropDownStyle = ComboBoxStyle.DropDown).Text = FileName
+                   AllControls(F).OfType(Of Button)().First(Function(B) B.Text = "Save" OrElse B.Text = "Open").PerformClick()
+               End Sub)
+    End Sub
+
     Public Shared Sub ClickButton(ByVal F As Control, ByVal ButtonText As String)
         Dim B As Button = AllControls(F).OfType(Of Button)().First(Function(X) X.Text.Replace("&", "") = ButtonText)
         B.PerformClick()
