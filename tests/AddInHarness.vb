@@ -61,6 +61,21 @@ Public Class AddInHarness
         Return F
     End Function
 
+    ''' <summary>Rewrites the registration date of the installed add-in to that many days ago.</summary>
+    Public Shared Sub SetRegistrationDate(ByVal DaysAgo As Integer)
+        Dim F As String = Path.Combine(DataFolder, "ssard1.gba")
+        Dim Parts As New List(Of String)
+        Using R As New BinaryReader(File.OpenRead(F))
+            While R.BaseStream.Position < R.BaseStream.Length
+                Parts.Add(R.ReadString())
+            End While
+        End Using
+        Parts(2) = Format(Today.AddDays(-DaysAgo), "Short Date")
+        Using Wr As New BinaryWriter(File.Create(F))
+            Parts.ForEach(AddressOf Wr.Write)
+        End Using
+    End Sub
+
     ''' <summary>The log entries of the workbook as "Type Value" lines.</summary>
     Public Shared Function Log(ByVal W As Excel.Workbook) As List(Of String)
         Return SpreadsheetAuditor.LogFns.GetLog(W).Items.Select(Function(I) I.TypeString & " " & I.LogValue).ToList()

@@ -29,17 +29,7 @@ Public Class StartTests
     Public Sub Start_AfterTheTrial_LeavesTheFirstGroupDisabled(ByVal DaysAgo As Integer, ByVal Enabled As Boolean)
         Using H As New AddInHarness()
         End Using
-        Dim F As String = Path.Combine(AddInHarness.DataFolder, "ssard1.gba")
-        Dim Parts As New List(Of String)
-        Using R As New BinaryReader(File.OpenRead(F))
-            While R.BaseStream.Position < R.BaseStream.Length
-                Parts.Add(R.ReadString())
-            End While
-        End Using
-        Parts(2) = Format(Today.AddDays(-DaysAgo), "Short Date")
-        Using Wr As New BinaryWriter(File.Create(F))
-            Parts.ForEach(AddressOf Wr.Write)
-        End Using
+        AddInHarness.SetRegistrationDate(DaysAgo)
         Using H As New AddInHarness(FreshInstall:=False)
             For Each Label As String In FirstGroup
                 Assert.Equal(Enabled, H.Button(Label).Enabled)
