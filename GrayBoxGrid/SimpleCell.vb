@@ -23,7 +23,8 @@ End Interface
 ''' <summary>
 ''' A text cell. Left and Top are the caller's (unzoomed, relative to the grid's data area); where
 ''' the grid draws the cell comes from the slot it is stored in. Until set, Width is the column's
-''' once the cell is in a grid (else measured from the text in the style's font) and Height is
+''' once the cell is in a grid (else measured from the text in the style's font, at least
+''' MinWidth, so a column sized from a short header still shows its values) and Height is
 ''' measured from the font.
 ''' </summary>
 Public Class SimpleCell
@@ -38,6 +39,7 @@ Public Class SimpleCell
     Friend GridColumn As Integer
 
     Friend Shared ReadOnly MeasureG As Graphics = Graphics.FromImage(New Bitmap(1, 1))
+    Private Const MinWidth As Integer = 48
 
     Public Overridable Property Tag() As Object Implements iCell.Tag
     Public Overridable Property CellValue() As String = "" Implements iCell.CellValue
@@ -74,7 +76,7 @@ Public Class SimpleCell
             If lclWidth >= 0 Then Return lclWidth
             If Parent IsNot Nothing Then Return Parent.ColumnWidth(GridColumn)
             Using F As Font = SimpleStyle.MakeFont(Style, 1)
-                Return CInt(Math.Ceiling(MeasureG.MeasureString(DisplayText, F).Width)) + 4
+                Return Math.Max(MinWidth, CInt(Math.Ceiling(MeasureG.MeasureString(DisplayText, F).Width)) + 4)
             End Using
         End Get
         Set(ByVal Value As Integer)

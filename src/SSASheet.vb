@@ -290,19 +290,15 @@ Public Class SSASheet
         End Get
     End Property
     ''' <summary>
-    ''' Leaves the title border as it is and paints the change-log markers over the base bitmap.
+    ''' The bitmap above (title marks of a referenced or inserted sheet) with the change-log
+    ''' markers painted over it.
     ''' </summary>
     Default Public Overloads ReadOnly Property toBitMap(ByVal SrcG As Drawing.Graphics, ByVal LF As XLChangeLog) As System.Drawing.Bitmap
         Get
-            If isReferenced Then
-                TitleStyle.BackColor = Brushes.BlanchedAlmond
-            Else
-                TitleStyle.BackColor = Brushes.White
-            End If
             Dim Results As Bitmap
             Dim G As Graphics
 
-            Results = MyBase.toBitMap(SrcG)
+            Results = toBitMap(SrcG)
             G = Graphics.FromImage(CType(Results, Image))
 
             DrawInsertedDeleted(LF, G)
