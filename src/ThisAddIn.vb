@@ -1731,6 +1731,8 @@ Public NotInheritable Class ThisAddIn
         If File.Exists(lclHelpLocation) Then
             Dim prc As Process = New Process
             prc.StartInfo.FileName = lclHelpLocation
+            ' Mono starts no opener for a document; on Unix the desktop's opener is xdg-open.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then prc.StartInfo.FileName = "xdg-open" : prc.StartInfo.Arguments = """" & lclHelpLocation & """"
             prc.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             prc.Start()
         End If
