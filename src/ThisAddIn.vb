@@ -1231,7 +1231,7 @@ Public NotInheritable Class ThisAddIn
         If lclLastBackup.LogUser <> W.Application.UserName Then Return True
 
         'Check to see if backup appropriate if different day
-        If DateDiff(DateInterval.Day, lclLastBackup.LogDate, Now) > lclOffsetFromToday Then Return True
+        If DateDiff(DateInterval.Day, lclLastBackup.LogDate, Now) >= lclOffsetFromToday Then Return True
 
         Return False
     End Function

@@ -148,7 +148,7 @@ Namespace Microsoft.Office.Core
             Using d
                 d.Filter = Filter
                 If InitialFileName <> "" Then
-                    d.InitialDirectory = IO.Path.GetDirectoryName(InitialFileName)
+                    d.InitialDirectory = IO.Path.GetDirectoryName(IO.Path.GetFullPath(InitialFileName)) ' a never saved workbook: the current folder
                     d.FileName = IO.Path.GetFileName(InitialFileName)
                     Dim ext As String = "*" & IO.Path.GetExtension(InitialFileName).ToLowerInvariant()
                     d.FilterIndex = Filters.List.FindIndex(Function(f) f.Extensions.Split(";"c).Contains(ext)) + 1
