@@ -25,21 +25,6 @@ Public Class OptionsAboutTests
                             End Sub)
     End Sub
 
-    ''' <summary>Sets the registration date of the installed file (its third, plain string).</summary>
-    Private Shared Sub SetInstallDate(ByVal D As Date)
-        Dim F As String = Path.Combine(AddInHarness.DataFolder, "ssard1.gba")
-        Dim Parts As New List(Of String)
-        Using R As New BinaryReader(File.OpenRead(F))
-            While R.BaseStream.Position < R.BaseStream.Length
-                Parts.Add(R.ReadString())
-            End While
-        End Using
-        Parts(2) = Format(D, "Short Date")
-        Using Wr As New BinaryWriter(File.Create(F))
-            Parts.ForEach(AddressOf Wr.Write)
-        End Using
-    End Sub
-
     <Fact>
     Public Sub Options_SavesThePreferencesForTheNextStart_WritesTheOverride_AndShowsTheLogSheets()
         Dim Backups As String = Path.Combine(Path.GetTempPath(), "ssa-backups") & "/"
@@ -101,7 +86,7 @@ Public Class OptionsAboutTests
     Public Sub About_ShowsTheTrialState_AndStoresTheUserAndKey(ByVal DaysAgo As Integer, ByVal State As String, ByVal Enabled As Boolean)
         Using H As New AddInHarness()
         End Using
-        SetInstallDate(Today.AddDays(-DaysAgo))
+        AddInHarness.SetRegistrationDate(DaysAgo)
         Dim Shown As New List(Of String)
         Using H As New AddInHarness(FreshInstall:=False)
             AddInHarness.Answer(Sub(F)
