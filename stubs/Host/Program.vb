@@ -1,4 +1,4 @@
-' The host program: does Excel's part for the add-in. It makes the stand-in Excel, starts the add-in
+' Stand-in for Excel itself, the host program: it does Excel's part for the add-in. It makes the stand-in Excel, starts the add-in
 ' as the Office tools runtime does, runs a Windows Forms message loop and runs the commands read
 ' from standard input, one a line, on the UI thread, each after the previous one has returned.
 Imports System.Globalization
