@@ -74,16 +74,17 @@ Public Class SSAFileList
     Private badFileChars As Char() = IO.Path.GetInvalidFileNameChars()
 
     ''' <summary>
-    ''' Splits at the last backslash. Invalid path characters are stripped from the folder part and
-    ''' invalid file-name characters from the name part. For example, "C:\a\b?.xls" becomes
-    ''' "C:\a\b.xls". With no backslash, the result is the cleaned name alone.
+    ''' Splits at the last backslash or slash, whichever comes later. Invalid path characters are
+    ''' stripped from the folder part and invalid file-name characters from the name part. For
+    ''' example, "C:\a\b?.xls" becomes "C:\a\b.xls". With neither, the result is the cleaned
+    ''' name alone.
     ''' </summary>
     Private Function CleanFilePath(ByVal inF As String) As String
         Dim I As Integer
         Dim fFolder As String
         Dim fName As String
 
-        I = inF.LastIndexOf("\")
+        I = inF.LastIndexOfAny("\/".ToCharArray())
         If I >= 0 Then
             fFolder = inF.Substring(0, I + 1)
             fName = inF.Substring(I + 1)

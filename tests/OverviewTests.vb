@@ -9,16 +9,16 @@ Imports Xunit
 Public Class OverviewTests
     ''' <summary>
     ''' Data, Calc and (unless left out) Report, formulas across them, the workbook name Total,
-    ''' the sheet name Local, and links to Other.xlsx beside the book and to a missing file.
+    ''' the sheet name Local, and links to Other.xlsx beside the book (its path written with /, as
+    ''' this machine writes paths) and to a missing file.
     ''' </summary>
     Private Shared Function MakeBook(ByVal H As AddInHarness, ByVal Name As String, Optional ByVal WithReport As Boolean = True) As String
-        Dim Dir As String = H.Folder.Replace("/", "\")
         Dim X As String = "<?xml version=""1.0""?><Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet"">" &
             "<Names><NamedRange ss:Name=""Total"" ss:RefersTo=""=Data!R1C1:R2C1""/></Names>" &
             "<Worksheet ss:Name=""Data""><Table>" &
             "<Row><Cell><Data ss:Type=""Number"">10</Data></Cell><Cell ss:Formula=""=RC[-1]*2""><Data ss:Type=""Number"">20</Data></Cell><Cell><Data ss:Type=""String"">Label</Data></Cell></Row>" &
             "<Row><Cell><Data ss:Type=""Number"">20</Data></Cell><Cell ss:Formula=""=RC[-1]*2""><Data ss:Type=""Number"">40</Data></Cell></Row>" &
-            "<Row><Cell ss:Formula=""='" & Dir & "\[Other.xlsx]Sheet1'!R1C1""/><Cell ss:Formula=""='\nowhere\[Missing.xlsx]Sheet1'!R1C1""/></Row>" &
+            "<Row><Cell ss:Formula=""='" & H.Folder & "/[Other.xlsx]Sheet1'!R1C1""/><Cell ss:Formula=""='\nowhere\[Missing.xlsx]Sheet1'!R1C1""/></Row>" &
             "</Table></Worksheet><Worksheet ss:Name=""Calc""><Names><NamedRange ss:Name=""Local"" ss:RefersTo=""=Calc!R1C2""/></Names><Table>" &
             "<Row><Cell ss:Formula=""=SUM(Total)+Data!R2C2""/><Cell><Data ss:Type=""Number"">5</Data></Cell></Row></Table></Worksheet>" &
             If(WithReport, "<Worksheet ss:Name=""Report""><Table><Row><Cell ss:Formula=""=Calc!R1C1*Local""/></Row></Table></Worksheet>", "") &
@@ -45,9 +45,11 @@ Public Class OverviewTests
             Assert.Equal({"Data", "Calc", "Report"}, Enumerable.Range(0, F.SheetCount).Select(Function(i) F.Sheet(i).SheetName))
             Assert.Equal(2, F.RangeNames.Count)
 
-            ' The links grid: a linked file that does not exist is grey.
+            ' The links grid: the file's name, its path as the tooltip; a missing file is grey.
             Dim L As New SSAFileList With {.Width = 100, .FileNames = F.ExternalFileNames}
             Assert.Equal(2, L.Rows)
+            Assert.Equal("Other.xlsx", L.Cell(0, 0).CellValue)
+            Assert.Equal(Path.Combine(H.Folder, "Other.xlsx"), CType(L.Cell(0, 0), GrayBoxGrid.SimpleCell).ToolTipText)
             Assert.Same(Brushes.Black, CType(L.Cell(0, 0), GrayBoxGrid.SimpleCell).Style.ForeColor)
             Assert.Same(Brushes.Gray, CType(L.Cell(1, 0), GrayBoxGrid.SimpleCell).Style.ForeColor)
 
