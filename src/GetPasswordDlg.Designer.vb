@@ -77,6 +77,7 @@ Partial Class GetPasswordDlg
         '
         Me.PwdEntry.Location = New System.Drawing.Point(74, 6)
         Me.PwdEntry.Name = "PwdEntry"
+        Me.PwdEntry.PasswordChar = Global.Microsoft.VisualBasic.ChrW(42)
         Me.PwdEntry.Size = New System.Drawing.Size(243, 20)
         Me.PwdEntry.TabIndex = 2
         '

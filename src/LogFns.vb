@@ -115,11 +115,11 @@ Public Class LogFns
             ' Steps down one from start position in the current log sheet, if on off screen sets, chooses new column.
             Dim NR As Range
             NR = R.Offset(1, 0)
-            ' For example, after row 65000 of column 1 the next entry is row 2 of column 6. Once
-            ' the column is past 250, the walk moves to row 2, column 1 of the next numbered
-            ' sheet.
+            ' For example, after row 65000 of column 1 the next entry is row 2 of column 6. After
+            ' the last block, at column 246, the walk moves to row 2, column 1 of the next
+            ' numbered sheet.
             If NR.Row > 65000 Then
-                If NR.Column > 250 Then
+                If NR.Column + 5 > 250 Then
                     ' Start new sheet
                     Dim NS As Worksheet
                     Dim WB As Workbook
@@ -162,10 +162,11 @@ Public Class LogFns
                             Dim Ss As String
                             Ss = R.Worksheet.Name.Substring(x + 1)
                             If IsNumeric(Ss) Then
-                                Dim ModName As String = R.Worksheet.Name.Substring(0, x) & "_" & CInt(Ss) - 1
+                                ' The sheet before _2 is the first one, which has no suffix.
+                                Dim ModName As String = R.Worksheet.Name.Substring(0, x) & If(CInt(Ss) - 1 = 1, "", "_" & CInt(Ss) - 1)
                                 Dim P As Workbook
                                 P = R.Worksheet.Parent
-                                NR = P.Worksheets(ModName).cells(65000, 250)
+                                NR = P.Worksheets(ModName).cells(65000, 246)
                             Else
                                 Return Nothing
                             End If
@@ -207,6 +208,16 @@ Public Class LogFns
             While Not ((R.Row > 65000) Or isBlankCell(R))
                 R = S.Cells(R.Row + 1, R.Column)
             End While
+            ' A full block goes on in a new block to its right, or after the block at column 246
+            ' on a new log sheet.
+            If R.Row > 65000 Then
+                If R.Column + 5 > 250 Then
+                    S = CreateNewLogSheet(S)
+                    R = CreateNewLogColumn(S, 1)
+                Else
+                    R = CreateNewLogColumn(S, R.Column + 5)
+                End If
+            End If
             Return R
 
         Else

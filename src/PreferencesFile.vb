@@ -74,8 +74,11 @@ Public Class PreferencesFile
 
                 Dim F2 As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
                 Dim PFS As New PreferencesFileStream
-                PFS = F2.Deserialize(FS2)
-                FS2.Close()
+                Try
+                    PFS = F2.Deserialize(FS2)
+                Finally
+                    FS2.Close()
+                End Try
                 OverviewLeft = PFS.OverviewLeft
                 OverviewHeight = PFS.OverviewHeight
                 OverviewTop = PFS.OverviewTop

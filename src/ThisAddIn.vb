@@ -242,7 +242,7 @@ Public NotInheritable Class ThisAddIn
             Try
                 Dim secCurrent As System.Security.AccessControl.DirectorySecurity = dirInfo.GetAccessControl()
                 secCurrent.ModifyAccessRule(System.Security.AccessControl.AccessControlModification.Add, _
-                                            New System.Security.AccessControl.FileSystemAccessRule(usersid, Security.AccessControl.FileSystemRights.Modify + Security.AccessControl.FileSystemRights.ReadAndExecute + Security.AccessControl.FileSystemRights.Write, Security.AccessControl.AccessControlType.Allow), False)
+                                            New System.Security.AccessControl.FileSystemAccessRule(usersid, Security.AccessControl.FileSystemRights.Modify Or Security.AccessControl.FileSystemRights.ReadAndExecute Or Security.AccessControl.FileSystemRights.Write, Security.AccessControl.AccessControlType.Allow), False)
                 dirInfo.SetAccessControl(secCurrent)
             Catch ex As PlatformNotSupportedException
                 ' The platform keeps no access rules; the folder stays as created.
@@ -535,20 +535,24 @@ Public NotInheritable Class ThisAddIn
         Cancel = True
     End Sub
 
-    Private Sub MainMenuInsertCellsHandler() Handles mainmenuInsertCells.Click
+    Private Sub MainMenuInsertCellsHandler(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef Cancel As Boolean) Handles mainmenuInsertCells.Click
         NewInsertHandler()
+        Cancel = True
     End Sub
 
-    Private Sub MainMenuInsertColumnsHandler() Handles mainmenuInsertColumn.Click
+    Private Sub MainMenuInsertColumnsHandler(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef Cancel As Boolean) Handles mainmenuInsertColumn.Click
         NewInsertHandler()
+        Cancel = True
     End Sub
 
-    Private Sub MainMenuInsertRowsHandler() Handles mainmenuInsertRow.Click
+    Private Sub MainMenuInsertRowsHandler(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef Cancel As Boolean) Handles mainmenuInsertRow.Click
         NewInsertHandler()
+        Cancel = True
     End Sub
 
-    Private Sub editMenuDeleteHandler() Handles editMenuDelete.Click
+    Private Sub editMenuDeleteHandler(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef Cancel As Boolean) Handles editMenuDelete.Click
         NewDeleteHandler()
+        Cancel = True
     End Sub
 
     ''' <summary>
@@ -655,10 +659,10 @@ Public NotInheritable Class ThisAddIn
                             lclLogEntry.LogValue = CorrectRangeReference(lclRange.EntireRow.Address, lclRange.Parent)
                             lclRange.EntireRow.Delete(Microsoft.Office.Interop.Excel.XlDeleteShiftDirection.xlShiftUp)
                     End Select
-                    lclDlg.Dispose()
                 Else
                     lclLogEntry = Nothing
                 End If
+                lclDlg.Dispose()
             End If
             If lclLogEntry IsNot Nothing Then WriteLogEntry(Application.ActiveWorkbook, lclLogEntry)
 
@@ -1244,7 +1248,7 @@ Public NotInheritable Class ThisAddIn
         dlg.AllowMultiSelect = False
         ' Show returns -1 only when the user confirms the dialog.
         If dlg.Show() = -1 Then
-            lclFile = dlg.SelectedItems(0)
+            lclFile = dlg.SelectedItems(1)
             lclNewFileType = GetSaveAsFileVersion(dlg.Filters.Item(dlg.FilterIndex).Description)
             Return lclFile
         Else
@@ -1364,7 +1368,7 @@ Public NotInheritable Class ThisAddIn
                 fDlg.InitialFileName = lclW.FullName
                 Dim lclFile As String
                 If fDlg.Show() = -1 Then
-                    lclFile = fDlg.SelectedItems(0)
+                    lclFile = fDlg.SelectedItems(1)
                     lclOverview = OpenOverviewWindow(lclW, lclFile)
                 End If
                 fDlg = Nothing
@@ -1555,6 +1559,8 @@ Public NotInheritable Class ThisAddIn
                 W.SaveAs(lclTmpFName, Microsoft.Office.Interop.Excel.XlFileFormat.xlXMLSpreadsheet)
             Catch ex As Exception
                 Dim lcl As ErrorHandler = New ErrorHandler(ErrorFile, "Error saving temporary file", ex.Message, lclTmpFName, Prefs.NotifyErrors)
+                isSaveEvent = False
+                W.Application.DisplayAlerts = True
                 Return Nothing
             End Try
             isSaveEvent = True
@@ -1577,6 +1583,7 @@ Public NotInheritable Class ThisAddIn
             lclFile.Load(lclTmpFName, lclOldFName)
             Return lclFile
         Catch ex As Exception
+            Dim lcl As ErrorHandler = New ErrorHandler(ErrorFile, "An error occurred opening file", ex.Message, lclOldFName, Prefs.NotifyErrors)
             Return Nothing
         End Try
     End Function
@@ -1621,6 +1628,9 @@ Public NotInheritable Class ThisAddIn
                 isSaveEvent = False
             Catch ex As Exception
                 Dim lcl As ErrorHandler = New ErrorHandler(ErrorFile, "GetXLFile.SaveAsXML", ex.Message, FileName, Prefs.NotifyErrors)
+                xlApp.DisplayAlerts = True
+                isSaveEvent = False
+                wb.Close(SaveChanges:=False)
                 Return Nothing
             End Try
         Else

@@ -5,15 +5,22 @@ Imports Xunit
 Public Class InsertDeleteTests
     Private Shared ReadOnly Grid()() As String = {New String() {"11", "12", "13", "14"}, New String() {"21", "22", "23", "24"}, New String() {"31", "32", "33", "34"}, New String() {"41", "42", "43", "44"}}
 
-    ''' <summary>Clicks a command bar button by its path, "BAR/CAPTION[/CAPTION]", as the host's menu command does.</summary>
-    Private Shared Sub Menu(ByVal H As AddInHarness, ByVal ButtonPath As String)
+    ''' <summary>
+    ''' Clicks a command bar button by its path, "BAR/CAPTION[/CAPTION]", as the host's menu command
+    ''' does; True when a handler cancelled Excel's own command behind the button.
+    ''' </summary>
+    Private Shared Function Menu(ByVal H As AddInHarness, ByVal ButtonPath As String) As Boolean
         Dim P() As String = ButtonPath.Split("/"c)
         Dim C As Object = H.App.CommandBars(P(0)).Controls(P(1))
         For i As Integer = 2 To P.Length - 1
             C = C.Controls(P(i))
         Next
-        CType(C, Microsoft.Office.Core.CommandBarButton).Execute()
-    End Sub
+        Dim B As Microsoft.Office.Core.CommandBarButton = C
+        Dim Cancelled As Boolean
+        AddHandler B.Click, Sub(Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef Cancel As Boolean) Cancelled = Cancel
+        B.Execute()
+        Return Cancelled
+    End Function
 
     ''' <summary>Asserts cells given as "B1=12,D4=" (empty after "=" means a blank cell).</summary>
     Private Shared Sub AssertCells(ByVal S As Excel.Worksheet, ByVal Cells As String)
@@ -37,7 +44,7 @@ Public Class InsertDeleteTests
             Assert.Equal("dDeleteRange Sheet1!$1:$1,Sheet1!$3:$3", AddInHarness.Log(W).Last())
             AssertCells(S, "A1=21,A2=41,A3=")
             S.Range("C:C").Select()
-            Menu(H, "Worksheet Menu Bar/&Edit/&Delete...")
+            Assert.True(Menu(H, "Worksheet Menu Bar/&Edit/&Delete..."))
             Assert.Equal("dDeleteColumns Sheet1!$C:$C", AddInHarness.Log(W).Last())
             AssertCells(S, "C1=23,D2=44,E2=")
         End Using
@@ -72,12 +79,43 @@ Public Class InsertDeleteTests
                                     AddInHarness.ClickButton(F, If(Choice = "Cancel", "Cancel", "OK"))
                                 End Sub)
             S.Range("B2:C3").Select()
-            Menu(H, ButtonPath)
+            Assert.True(Menu(H, ButtonPath))
             Assert.Equal(If(ButtonPath.Contains("Delete"), "Delete", "Insert"), Title)
             Dim L As List(Of String) = AddInHarness.Log(W)
             Assert.Equal(Before + If(Logged Is Nothing, 0, 1), L.Count)
             If Logged IsNot Nothing Then Assert.Equal(Logged, L.Last())
             AssertCells(S, Cells)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A full block of the log goes on in the next block, and after the last block (column 246)
+    ''' on a new log sheet; reading the log walks on to both.
+    ''' </summary>
+    <Fact>
+    Public Sub Insert_WithTheLogBlockFull_LogsInTheNextBlockOrSheet()
+        Using H As New AddInHarness()
+            Dim W As Excel.Workbook = H.App.Workbooks.Open(H.MakeBook("Full.xlsx", Grid))
+            Dim S As Excel.Worksheet = W.Worksheets("Sheet1")
+            Dim L As Excel.Worksheet = W.Worksheets("SSALog")
+            For R As Integer = 4 To 65000
+                L.Cells(R, 1).Value = Now
+            Next
+            S.Range("2:2").Select()
+            Menu(H, "Row/&Rows")
+            Assert.Equal({"Date", "nInsertRange"}, {L.Cells(1, 6).Value, L.Cells(2, 7).Value})
+            Assert.Equal("nInsertRange Sheet1!$2:$2", AddInHarness.Log(W).Last())
+            For C As Integer = 11 To 246 Step 5
+                L.Cells(1, C).Value = "Date"
+            Next
+            For R As Integer = 2 To 65000
+                L.Cells(R, 246).Value = Now
+            Next
+            Menu(H, "Row/&Rows")
+            Dim L2 As Excel.Worksheet = W.Worksheets("SSALog_2")
+            Assert.Equal({"Date", "nInsertRange"}, {L2.Cells(1, 1).Value, L2.Cells(2, 2).Value})
+            Dim N As Excel.Range = SpreadsheetAuditor.LogFns.GetNextLogEntry(L.Cells(65000, 246))
+            Assert.Equal("SSALog_2!$A$2", N.Worksheet.Name & "!" & N.Address)
         End Using
     End Sub
 

@@ -16,10 +16,10 @@ Public Class OptionsAboutTests
                             End Sub)
     End Sub
 
-    ''' <summary>Queues the answer to the password prompt and notes that it came.</summary>
+    ''' <summary>Queues the answer to the password prompt and notes that it came and how it shows the entry.</summary>
     Private Shared Sub AnswerPassword(ByVal Seen As List(Of String), ByVal Pwd As String)
         AddInHarness.Answer(Sub(F)
-                                Seen.Add(F.Name)
+                                Seen.Add(F.Name & " " & Ctl(Of TextBox)(F, "PwdEntry").PasswordChar)
                                 Ctl(Of TextBox)(F, "PwdEntry").Text = Pwd
                                 AddInHarness.ClickButton(F, "OK")
                             End Sub)
@@ -159,7 +159,7 @@ Public Class OptionsAboutTests
                 Assert.Equal(If(Pwd = "wrong", "", "Jane Doe"), Stored)
             Next
         End Using
-        Assert.Equal({"SetPasswordDlg", "Spreadsheet Auditor", "True", "False", "GetPasswordDlg", "GetPasswordDlg", "GetPasswordDlg", "GetPasswordDlg"}, Seen)
+        Assert.Equal({"SetPasswordDlg", "Spreadsheet Auditor", "True", "False", "GetPasswordDlg *", "GetPasswordDlg *", "GetPasswordDlg *", "GetPasswordDlg *"}, Seen)
     End Sub
 
     <Fact>

@@ -85,6 +85,25 @@ Public Class OverviewTests
         End Using
     End Sub
 
+    ''' <summary>When the export to the temporary file fails, no window opens and later saves are still logged.</summary>
+    <Fact>
+    Public Sub Overview_WhenTheExportFails_OpensNothingAndLaterSavesAreLogged()
+        Using H As New AddInHarness()
+            Dim W As Excel.Workbook = H.App.Workbooks.Open(MakeBook(H, "Book.xlsx"))
+            Dim Tmp As String = Path.Combine(AddInHarness.DataFolder, "SSATemp.xml")
+            Directory.CreateDirectory(Tmp)
+            AddInHarness.AnswerWith("OK")
+            H.Button("Overview").PerformClick()
+            Directory.Delete(Tmp)
+            Assert.Empty(Overviews())
+            Assert.True(H.App.DisplayAlerts)
+            Dim Before As Integer = AddInHarness.Log(W).Count
+            W.Worksheets("Data").Cells(1, 1).Value = 15
+            W.UserSave(False)
+            Assert.Equal(Before + 1, AddInHarness.Log(W).Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Compare_WithALoggedBackup_MarksChangesAndTakesTheInsertsLoggedSince()
         Using H As New AddInHarness()

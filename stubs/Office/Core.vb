@@ -141,7 +141,7 @@ Namespace Microsoft.Office.Core
             End Get
         End Property
 
-        ''' <summary>Shows the dialog; -1 when the user chose a file (SelectedItems(0)), 0 otherwise.</summary>
+        ''' <summary>Shows the dialog; -1 when the user chose a file (SelectedItems(1)), 0 otherwise.</summary>
         Public Function Show() As Integer
             Dim d As System.Windows.Forms.FileDialog
             If Kind = MsoFileDialogType.msoFileDialogSaveAs Then d = New System.Windows.Forms.SaveFileDialog Else d = New System.Windows.Forms.OpenFileDialog
@@ -165,10 +165,10 @@ Namespace Microsoft.Office.Core
     Public Class FileDialogSelectedItems
         Friend ReadOnly List As New List(Of String)
 
-        ''' <summary>The chosen files from item 0 on, as the add-in reads them.</summary>
+        ''' <summary>The chosen files from item 1 on, as Office counts them.</summary>
         Default Public ReadOnly Property Item(ByVal Index As Integer) As String
             Get
-                Return List(Index)
+                Return List(Index - 1)
             End Get
         End Property
     End Class

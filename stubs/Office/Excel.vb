@@ -303,14 +303,16 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             Dim d As Core.FileDialog = App.FileDialog(Core.MsoFileDialogType.msoFileDialogSaveAs)
             d.InitialFileName = mFullName
-            If d.Show() = -1 Then SaveTo(d.SelectedItems(0), Nothing)
+            If d.Show() = -1 Then SaveTo(d.SelectedItems(1), Nothing)
         End Sub
 
+        ''' <summary>A write that fails leaves the workbook as it was.</summary>
         Private Sub SaveTo(ByVal fileName As String, ByVal format As Object)
-            mFullName = Full(fileName)
-            mFormat = If(format Is Nothing, FormatOf(mFullName), CType(format, XlFileFormat))
+            Dim name As String = Full(fileName)
+            Write(name, False)
+            mFullName = name
+            mFormat = If(format Is Nothing, FormatOf(name), CType(format, XlFileFormat))
             mReadOnly = False
-            Write(mFullName, False)
         End Sub
 
         ''' <summary>The full path, with "\" read as the folder separator where "/" is.</summary>
