@@ -129,6 +129,8 @@ Public Class SSAFile
 
     Private Sub InitializeRangeandFileLinks()
         If lclXLFile IsNot Nothing Then
+            lclRangeNameGrid = Nothing
+            lclFileLinksGrid = Nothing
             ' A grid is created only when there is something to list, so both stay Nothing for a
             ' workbook without names or links.
             If lclXLFile.RangeNames.Count > 0 Then
@@ -261,6 +263,7 @@ Public Class SSAFile
     ''' </summary>
     Public Sub NewDraw(ByVal Reposition As Boolean)
         If lclXLFile IsNot Nothing Then
+            If lclG IsNot Nothing Then lclG.Dispose()
             lclG = Me.CreateGraphics
             If Reposition = True Then
                 PositionObjects()
@@ -278,6 +281,7 @@ Public Class SSAFile
     End Sub
 
     Private Sub InitializeBitMaps()
+        If lclG IsNot Nothing Then lclG.Dispose()
         lclG = Me.CreateGraphics
         If lclXLFile IsNot Nothing Then
             ' The array has one more slot than there are sheets; only the first Count are filled.
@@ -498,6 +502,7 @@ Public Class SSAFile
     ''' × (width / count) with Top 0.
     ''' </summary>
     Private Sub SelectSheet(ByVal NewSheet As Integer)
+        If lclG IsNot Nothing Then lclG.Dispose()
         lclG = CreateGraphics()
         Dim R As Rectangle
         If lclSelectedSheet <> -1 Then
@@ -521,7 +526,7 @@ Public Class SSAFile
                 R = New Rectangle(.Left, .Top, .Width, .Height)
                 lclG.FillRectangle(Brushes.White, R)
                 .Width = (Me.Width * 3) / 4
-                .Height = (Me.Height * 3) / 4 - 20
+                .Height = (Me.Height * 3) / 4 - 10
                 .Left = (Me.Width - .Width) / 2
                 .Top = (Me.Height / 4) + 5
             End With
@@ -721,7 +726,7 @@ Public Class SSAFile
                                     lclG.DrawPath(P, cell)
                                 Else
                                     Dim FC As iCell = FindCell(XF)
-                                    Dim cell As GraphicsPath = ConnectHiddenCells(FC, C, P, True)
+                                    Dim cell As GraphicsPath = ConnectHiddenCells(C, FC, P, True)
                                     lclG.DrawPath(P, cell)
                                 End If
                             End If

@@ -80,6 +80,7 @@ Public Class SSARangeName
             Dim R As New Rectangle(0, 0, Width * Zoom, Height * Zoom)
             DrawAlternateCellIndicator(R, SrcG)
             DrawChangeIndicators(R, SrcG)
+            SrcG.Dispose()
             Return Results
         End Get
     End Property
@@ -98,17 +99,17 @@ Public Class SSARangeName
                 If J < fromPoint.Y Then
                     Return New Point(Right, Bottom)
                 ElseIf J = fromPoint.Y Then
-                    Return New Point(I, Bottom)
+                    Return New Point(Right, J)
                 ElseIf J > fromPoint.Y Then
                     Return New Point(Right, Top)
                 End If
             ElseIf I = fromPoint.X Then
                 If J < fromPoint.Y Then
-                    Return New Point(Right, J)
+                    Return New Point(I, Bottom)
                 ElseIf J = fromPoint.Y Then
                     Return New Point(I, J)
                 ElseIf J > fromPoint.Y Then
-                    Return New Point(Left, Bottom)
+                    Return New Point(I, Top)
                 End If
             ElseIf I > fromPoint.X Then
                 If J < fromPoint.Y Then

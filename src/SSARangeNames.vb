@@ -21,8 +21,11 @@ Public Class SSARangeNames
     End Property
 
     Private Sub InitializeList()
-        ' An empty list leaves the previous rows and cells in place.
-        If lclRN.Count <= 0 Then Exit Sub
+        ' An empty list clears the previous rows and cells.
+        If lclRN.Count <= 0 Then
+            Rows = 0
+            Exit Sub
+        End If
         Dim R As Integer
         Dim C As SSARangeName
 

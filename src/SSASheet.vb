@@ -196,9 +196,9 @@ Public Class SSASheet
         Return Results
     End Function
     ''' <summary>
-    ''' Takes the larger of the two fit ratios, so only one dimension is sure to fit. The result is
-    ''' clamped to the range 0.1 to 1. For example, width 400 over 800 gives 0.5 and height 300 over
-    ''' 1000 gives 0.3, so Zoom is 0.5. Sheet must not be Nothing.
+    ''' Takes the smaller of the two fit ratios, so both dimensions fit. The result is clamped to
+    ''' the range 0.1 to 1. For example, width 400 over 800 gives 0.5 and height 300 over 1000 gives
+    ''' 0.3, so Zoom is 0.3. Sheet must not be Nothing.
     ''' </summary>
     Public Sub ZoomtoFit()
         If Rows > 0 And Columns > 0 Then
@@ -208,7 +208,7 @@ Public Class SSASheet
             Dim CellRateHeight As Single
             CellRateWidth = CSng(Width / TotalWidth(maxcols - 1))
             CellRateHeight = CSng(Height / TotalHeight(maxrows - 1))
-            If CellRateWidth > CellRateHeight Then
+            If CellRateWidth < CellRateHeight Then
                 Zoom = CellRateWidth
             Else
                 Zoom = CellRateHeight
@@ -302,6 +302,7 @@ Public Class SSASheet
             G = Graphics.FromImage(CType(Results, Image))
 
             DrawInsertedDeleted(LF, G)
+            G.Dispose()
             Return Results
         End Get
     End Property
@@ -395,6 +396,7 @@ Public Class SSASheet
             R = toRectangle(CR.StartAddress.Row, CR.StartAddress.Column, GetEndRow(CR), GetEndCol(CR), True)
             G.DrawRectangle(P, R)
         End If
+        P.Dispose()
     End Sub
     ''' <summary>
     ''' Deletions are drawn as black lines, while insertions get green rectangles.
@@ -410,6 +412,7 @@ Public Class SSASheet
         Else
             DrawLine_Range(CR.StartAddress.Row, CR.StartAddress.Column, GetEndRow(CR), GetEndCol(CR), P, G)
         End If
+        P.Dispose()
     End Sub
     ''' <summary>
     ''' A single-cell reference has no EndAddress, so the start column is used for both ends.
