@@ -43,10 +43,6 @@ End Class
 ''' the Ob form, the same four with the type as its number (ObType).
 ''' </summary>
 Public Class XLChangeLogItem
-    ''' <summary>
-    ''' The four names SSASheet tests share the values of those the add-in writes: whole-row
-    ''' operations are logged as the *Range members.
-    ''' </summary>
     Public Enum LogEntryType
         nInsertRange = 1
         nInsertColumns = 2
@@ -56,10 +52,6 @@ Public Class XLChangeLogItem
         bBackUp = 6
         sSave = 7
         sSaveAs = 8
-        row_inserted = nInsertRange
-        column_inserted = nInsertColumns
-        rows_deleted = dDeleteRange
-        row_deleted = dDeleteColumns
     End Enum
 
     Private Shared ReadOnly TypeNames() As String = {"", "nInsertRange", "nInsertColumns", "dDeleteRange", "dDeleteColumns", "oOpenFile", "bBackUp", "sSave", "sSaveAs"}

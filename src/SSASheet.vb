@@ -370,13 +370,13 @@ Public Class SSASheet
                 CR = CType(CO, XLCellRef)
                 If CR.Sheet = lclXLSheet.SheetName Then
                     Select Case thislogEntry.LogEntry
-                        Case XLChangeLogItem.LogEntryType.row_deleted
+                        Case XLChangeLogItem.LogEntryType.dDeleteColumns
                             DrawDeleted(CR, G, True)
-                        Case XLChangeLogItem.LogEntryType.rows_deleted
+                        Case XLChangeLogItem.LogEntryType.dDeleteRange
                             DrawDeleted(CR, G, False)
-                        Case XLChangeLogItem.LogEntryType.row_inserted
+                        Case XLChangeLogItem.LogEntryType.nInsertRange
                             DrawInserted(CR, G)
-                        Case XLChangeLogItem.LogEntryType.column_inserted
+                        Case XLChangeLogItem.LogEntryType.nInsertColumns
                             DrawInserted(CR, G)
                     End Select
                 End If

@@ -142,7 +142,6 @@ Public Class XLImportTests
         ' A numeric type cell is the Ob form: the type's number.
         Dim Ob As XLChangeLogItem = L.Items(3)
         Assert.Equal(XLChangeLogItem.LogEntryType.dDeleteColumns, Ob.LogEntry)
-        Assert.Equal(XLChangeLogItem.LogEntryType.row_deleted, Ob.LogEntry)
         Assert.Equal(New Date(2026, 12, 11, 11, 0, 0), Ob.LogDate)
         Assert.Equal("bob", Ob.LogUser)
         ' A save, not the later backup; the newest of a type; Nothing when there is none.
@@ -170,7 +169,6 @@ Public Class XLImportTests
             Dim Ob As New XLChangeLogItem With {.ObType = Written.ObType}
             Assert.Equal(Written.TypeString, Ob.TypeString)
         Next
-        Assert.Equal("nInsertRange", New XLChangeLogItem(Now, XLChangeLogItem.LogEntryType.row_inserted, "", "").TypeString)
         Dim Item As New XLChangeLogItem
         Assert.Throws(Of ArgumentException)(Sub() Item.TypeString = "42")
     End Sub
