@@ -127,11 +127,8 @@ Public Class NewAbout
     End Sub
 
     Private Sub SetPwdButton_Click(sender As System.Object, e As System.EventArgs) Handles SetPwdButton.Click
-        Dim pwd As Boolean
-        pwd = Globals.ThisAddIn.GetAdministratorPassword()
-        If pwd Then
-            Dim chg As Boolean
-            chg = Globals.ThisAddIn.SetAdministratorPassword()
+        If Globals.ThisAddIn.GetAdministratorPassword() Then
+            Globals.ThisAddIn.SetAdministratorPassword()
         End If
     End Sub
 End Class

@@ -422,7 +422,6 @@ Public Class SSAFile
             Dim Pos As Point = Me.PointToClient(MousePosition)
             C = lclRangeNameGrid.GetCellAt(Pos)
             If C IsNot Nothing Then
-                Dim R As XLRangeName = CType(C.Tag, XLRangeName)
                 lclRangeNameGrid.ClearSelection(lclG)
                 lclRangeNameGrid.SelectCell(C, True, lclG)
                 RefreshRngandFileBitMaps()
@@ -667,8 +666,7 @@ Public Class SSAFile
             End If
             ' Grouping is off by default for dependents (lclGroupDep starts False).
             If lclGroupDep Then
-                Dim NewList As ArrayList = CommonFns.CollapseDependents(depList)
-                depList = NewList
+                depList = CommonFns.CollapseDependents(depList)
             End If
             If depList IsNot Nothing AndAlso depList.Count > 0 Then
                 Dim P As Pen = SetPen(True, Level)
@@ -771,8 +769,7 @@ Public Class SSAFile
                 If RN.XLRangeName IsNot Nothing Then PrecList = RN.XLRangeName.Precedents
             End If
             If lclGroupPrec = False Then
-                Dim NewList As ArrayList = CommonFns.UnCollapsePrecedents(PrecList)
-                PrecList = NewList
+                PrecList = CommonFns.UnCollapsePrecedents(PrecList)
             End If
             If PrecList IsNot Nothing AndAlso PrecList.Count > 0 Then
                 For i As Integer = 0 To PrecList.Count - 1

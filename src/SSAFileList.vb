@@ -93,9 +93,7 @@ Public Class SSAFileList
             fName = inF
         End If
 
-        Dim F As String
-        F = IO.Path.Combine(ReplaceAny(badPathChars, fFolder), ReplaceAny(badFileChars, fName))
-        Return F
+        Return IO.Path.Combine(ReplaceAny(badPathChars, fFolder), ReplaceAny(badFileChars, fName))
     End Function
     ''' <summary>
     ''' Drops every character found in C rather than substituting it. An empty input gives an empty

@@ -75,7 +75,7 @@ Public Class SSARangeName
             Dim SrcG As Graphics
 
             Results = MyBase.toBitMap(G)
-            SrcG = Graphics.FromImage(CType(Results, Image))
+            SrcG = Graphics.FromImage(Results)
 
             Dim R As New Rectangle(0, 0, Width * Zoom, Height * Zoom)
             DrawAlternateCellIndicator(R, SrcG)

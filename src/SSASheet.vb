@@ -284,9 +284,7 @@ Public Class SSASheet
             Else
                 TitleStyle.BorderWidth = 0
             End If
-            Dim Results As Bitmap
-            Results = MyBase.toBitMap(SrcG)
-            Return Results
+            Return MyBase.toBitMap(SrcG)
         End Get
     End Property
     ''' <summary>
@@ -299,7 +297,7 @@ Public Class SSASheet
             Dim G As Graphics
 
             Results = toBitMap(SrcG)
-            G = Graphics.FromImage(CType(Results, Image))
+            G = Graphics.FromImage(Results)
 
             DrawInsertedDeleted(LF, G)
             G.Dispose()

@@ -955,9 +955,8 @@ Public NotInheritable Class ThisAddIn
                     W.Application.StatusBar = ""
                 End Try
                 Try
-                    Dim lclFormat As Integer = lclNewFileType
                     isSaveEvent = True
-                    W.SaveAs(lclSaveAsFile, lclFormat)
+                    W.SaveAs(lclSaveAsFile, lclNewFileType)
                     isSaveEvent = False
                     Return True
                 Catch ex As Exception
@@ -968,10 +967,9 @@ Public NotInheritable Class ThisAddIn
                 End Try
             Else
                 WriteLogEntry(W, li2)
-                Dim lclFormat As Integer = lclNewFileType
                 Try
                     isSaveEvent = True
-                    W.SaveAs(lclSaveAsFile, lclFormat)
+                    W.SaveAs(lclSaveAsFile, lclNewFileType)
                     isSaveEvent = False
                     Return True
                 Catch ex As Exception
@@ -1534,7 +1532,7 @@ Public NotInheritable Class ThisAddIn
             Dim lclYN As MsgBoxResult = MsgBox("The file needs to be saved. Save now?", MsgBoxStyle.YesNoCancel, "Auditor")
             If lclYN <> MsgBoxResult.Yes Then Return Nothing
         ElseIf W.Saved = False And W.ReadOnly = True Then
-            Dim lclYN As MsgBoxResult = MsgBox("Can't save a read-only file.  Please save manually.", MsgBoxStyle.Exclamation, "Spreadsheet Auditor")
+            MsgBox("Can't save a read-only file.  Please save manually.", MsgBoxStyle.Exclamation, "Spreadsheet Auditor")
             Return Nothing
         End If
 
@@ -1722,14 +1720,13 @@ Public NotInheritable Class ThisAddIn
 
 
     Public Sub SaveandBackupNow()
-        Dim lclBackupandSave As Boolean
         Dim lclWb As Microsoft.Office.Interop.Excel.Workbook = Application.ActiveWorkbook
         ' An empty folder means the workbook has never been saved, so a Save As with a forced
         ' backup is used.
         If Path.GetDirectoryName(lclWb.FullName) = "" Then
-            lclBackupandSave = SaveSheetXLS(lclWb, True, True)
+            SaveSheetXLS(lclWb, True, True)
         Else
-            lclBackupandSave = SaveSheetXLS(lclWb, False, True)
+            SaveSheetXLS(lclWb, False, True)
         End If
     End Sub
 
