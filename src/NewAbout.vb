@@ -5,7 +5,7 @@ Public Class NewAbout
     Private lclInstallDate As Date
     Private rgsValidChars As String = "0123456789ABCDEFGHJKLMNPQRTUVWXY"
 
-    Private Sub OK_Button_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub

@@ -2,7 +2,7 @@ Imports System.Drawing.Drawing2D
 Imports XLImport
 Imports GrayBoxGrid
 Public Class SSAFile
-    Private USEINSERDELETEEVENTS As Boolean = False
+    Private USEINSERTDELETEEVENTS As Boolean = False
 
     Public Sub New()
 
@@ -79,7 +79,7 @@ Public Class SSAFile
         ' The insert/delete log covers only the span between the two files' last write dates.
         lclChangeLog = lclXLFile.ChangeLog.GetInsertDeleteItems(lclCompareFile.LastWriteDate, lclXLFile.LastWriteDate)
         ' The comparison runs before the sheet controls are built.
-        lclXLFile.Compareto(lclCompareFile, USEINSERDELETEEVENTS)
+        lclXLFile.Compareto(lclCompareFile, USEINSERTDELETEEVENTS)
 
         InitializeSheets()
         InitializeRangeandFileLinks()
