@@ -1059,18 +1059,8 @@ Public NotInheritable Class ThisAddIn
                 Return True
             Case XlFileFormat.xlExcel5
                 Return True
-            Case XlFileFormat.xlOpenXMLTemplate
-                Return True
-
-            Case XlFileFormat.xlOpenXMLTemplateMacroEnabled
-                Return True
-
             Case XlFileFormat.xlOpenXMLWorkbook
                 Return True
-
-            Case XlFileFormat.xlOpenXMLWorkbookMacroEnabled
-                Return True
-
             Case XlFileFormat.xlOpenDocumentSpreadsheet
                 Return True
         End Select
